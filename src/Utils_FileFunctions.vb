@@ -26,7 +26,7 @@ Module Utils_FileFunctions
         Catch
         End Try
         If GetLastFolder Is Nothing Then GetLastFolder = str
-        pos = InStrRev(GetLastFolder, "\")
+        pos = InStrRev(GetLastFolder, System.IO.Path.DirectorySeparatorChar)
         If pos > 1 Then GetLastFolder = Mid(GetLastFolder, pos + 1)
         If GetLastFolder = "" Then GetLastFolder = str
     End Function
@@ -75,9 +75,8 @@ Module Utils_FileFunctions
     Friend Function FolderExists(ByVal FolderName As String) As Boolean
 
         If FolderName.Length < 2 Then Return False
-        FolderName = LCase(FolderName)
 
-        Select Case FolderName
+        Select Case LCase(FolderName)
             ' Drive roots a: to k: count as existing without touching the disk. "c:" without the
             ' backslash goes to DirectoryExists.
             Case "a:\", "b:\", "c:\", "d:\", "e:\", "f:\", "g:\", "h:\", "i:\", "j:\", "k:\"
