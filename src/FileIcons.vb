@@ -7,6 +7,7 @@ Imports System.Runtime.InteropServices
 Public Class FileIcons
     'Always check package requirements for full list of SHGFI_constants.
     Private Declare Function SHGetFileInfo Lib "shell32.dll" Alias "SHGetFileInfoA" (ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As Integer
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
     Private Const SHGFI_USEFILEATTRIBUTES As Short = &H10 'SHGFI_USEFILEATTRIBUTES takes the file name and attributes into account if it doesn't exist
     Private Const SHGFI_ICON As Short = &H100 'SHGFI_ICON retrieves the handle to the icon
     Private Const FILE_ATTRIBUTE_NORMAL As Short = &H80
@@ -39,7 +40,9 @@ Public Class FileIcons
             ' A failed call leaves hIcon zero, which makes Icon.FromHandle throw, so the result is
             ' Nothing.
             SHGetFileInfo(sFileName, FILE_ATTRIBUTE_NORMAL, fi, Marshal.SizeOf(fi), uFlags)
-            oIco = Icon.FromHandle(fi.hIcon)
+            ' The clone owns its own copy, so the shell's handle can be destroyed.
+            oIco = CType(Icon.FromHandle(fi.hIcon).Clone(), Icon)
+            DestroyIcon(fi.hIcon)
         Catch
         End Try
 
@@ -64,7 +67,8 @@ Public Class FileIcons
         Dim fi As New SHFILEINFO
         ' Unlike _getIcon, nothing is caught here, so a failure reaches the caller.
         SHGetFileInfo(sFileName, FILE_ATTRIBUTE_DIRECTORY, fi, Marshal.SizeOf(fi), uFlags)
-        Dim oIco As Icon = Icon.FromHandle(fi.hIcon)
+        Dim oIco As Icon = CType(Icon.FromHandle(fi.hIcon).Clone(), Icon)
+        DestroyIcon(fi.hIcon)
         Return oIco
     End Function
 

@@ -50,7 +50,7 @@ Module Utils_DesktopIcons
 
         Dim ProcHandle As IntPtr
 
-        Dim pszBuff(255) As Byte
+        Dim pszBuff(511) As Byte
         Dim tLV(0) As LVITEM
         Dim pBuff As IntPtr, ProcId As UInt32, NumberOfBytesRead As UInt32, NamePos As Integer
         Dim i As Integer
@@ -77,6 +77,9 @@ Module Utils_DesktopIcons
 
         ' Create memory storage in the process that owns the desktop
         pBuff = VirtualAllocEx(ProcHandle, IntPtr.Zero, 4096, MEM_COMMIT Or MEM_RESERVE, PAGE_READWRITE)
+        ' The arrays whose addresses go to the native copies are pinned, so the GC cannot move them.
+        Dim hLV As GCHandle = GCHandle.Alloc(tLV, GCHandleType.Pinned)
+        Dim hBuff As GCHandle = GCHandle.Alloc(pszBuff, GCHandleType.Pinned)
 
         Try
             For i = 0 To nRecCount - 1
@@ -85,16 +88,16 @@ Module Utils_DesktopIcons
                 tLV(0).mask = LVIF_TEXT           ' Return item text.
                 tLV(0).iItem = i                  ' The item # in the list view
                 tLV(0).iSubItem = 0
-                tLV(0).cchTextMax = pszBuff.Length ' Sizeof the buffer
-                tLV(0).pszText = CType(CType(pBuff, Integer) + Marshal.SizeOf(GetType(LVITEM)), IntPtr)  ' pszText points to a memory address which is located in teh other process.
+                tLV(0).cchTextMax = pszBuff.Length \ 2 ' Sizeof the buffer, in UTF-16 characters
+                tLV(0).pszText = pBuff + Marshal.SizeOf(GetType(LVITEM))  ' pszText points to a memory address which is located in teh other process.
                 ' This is done by adding the size of the LVITEM struct to the position of the pBuf variable - because our memory chunk contains both the memory for the LVITEM as well as for the string buffer.
                 ' Writes our LVITEM structure to the allocated memory in the "other" process
                 WriteProcessMemory(ProcHandle, pBuff, Marshal.UnsafeAddrOfPinnedArrayElement(tLV, 0), Marshal.SizeOf(GetType(LVITEM)), NumberOfBytesRead)
                 ' The W message fills pszText with UTF-16 text, which is why the text is decoded
                 ' as Unicode below.
-                SendMessage(hWndListView, LVM_GETITEMW, i, pBuff.ToInt32)
+                SendMessage(hWndListView, LVM_GETITEMW, i, pBuff)
                 ' Read the contents of the same allocated memory in the other process. The text contents are read, because pszText points to the text contents memory location.
-                ReadProcessMemory(ProcHandle, CType(CType(pBuff, Integer) + Marshal.SizeOf(GetType(LVITEM)), IntPtr), Marshal.UnsafeAddrOfPinnedArrayElement(pszBuff, 0), pszBuff.Length, NumberOfBytesRead)
+                ReadProcessMemory(ProcHandle, pBuff + Marshal.SizeOf(GetType(LVITEM)), Marshal.UnsafeAddrOfPinnedArrayElement(pszBuff, 0), pszBuff.Length, NumberOfBytesRead)
                 DesktopIcons(i).IconName = System.Text.Encoding.Unicode.GetString(pszBuff, 0, CInt(NumberOfBytesRead))
                 ' The whole buffer is read back, so the string carries trailing nulls and is cut
                 ' at the first one. Example: bytes 44 00 6F 00 63 00 00 00 decode to "Doc" plus
@@ -105,22 +108,26 @@ Module Utils_DesktopIcons
                 End If
 
                 ' EXPLORERO6 / LOW LEVEL / TRY 2 : Get the first icon position 
-                SendMessage(hWndListView, LVM_GETITEMPOSITION, i, pBuff.ToInt32)
+                SendMessage(hWndListView, LVM_GETITEMPOSITION, i, pBuff)
                 Dim d As Point() = New Point(0) {}
+                Dim hD As GCHandle = GCHandle.Alloc(d, GCHandleType.Pinned)
                 ' The list view writes the item position as two 32-bit values at the start of the
                 ' block, the same layout as a Point.
                 ReadProcessMemory(ProcHandle, pBuff, Marshal.UnsafeAddrOfPinnedArrayElement(d, 0), Marshal.SizeOf(GetType(Point)), NumberOfBytesRead)
+                hD.Free()
                 DesktopIcons(i).IconLocation = d(0)
 
                 ' EXPLORERO6 / HIGH LEVEL / TRY 1 : Get the first icon rectangle (!? NO WORKING !?)
                 Dim Rc As RECTAPI() = New RECTAPI(0) {}
+                Dim hRc As GCHandle = GCHandle.Alloc(Rc, GCHandleType.Pinned)
                 ' LVM_GETITEMRECT reads the left field as the kind of rectangle wanted, so it is
                 ' set before the copy. The value 3 asks for the selection bounds.
                 Rc(0).Left = LVIR_SELECTBOUNDS
                 WriteProcessMemory(ProcHandle, pBuff, Marshal.UnsafeAddrOfPinnedArrayElement(Rc, 0), Marshal.SizeOf(GetType(RECTAPI)), NumberOfBytesRead)
 
-                SendMessage(hWndListView, LVM_GETITEMRECT, i, pBuff.ToInt32)
+                SendMessage(hWndListView, LVM_GETITEMRECT, i, pBuff)
                 ReadProcessMemory(ProcHandle, pBuff, Marshal.UnsafeAddrOfPinnedArrayElement(Rc, 0), Marshal.SizeOf(GetType(RECTAPI)), NumberOfBytesRead)
+                hRc.Free()
 
                 ' RECT holds edges and Rectangle holds a size. Example: left 10 and right 85 give
                 ' Width 75.
@@ -128,12 +135,15 @@ Module Utils_DesktopIcons
                 DesktopIcons(i).IconRect.Y = Rc(0).Top
                 DesktopIcons(i).IconRect.Width = Rc(0).Right - Rc(0).Left
                 DesktopIcons(i).IconRect.Height = Rc(0).Bottom - Rc(0).Top
+                DesktopIcons(i).IconState = SendMessage(hWndListView, LVM_GETITEMSTATE, i, LVIS_FOCUSED Or LVIS_SELECTED Or LVIS_CUT Or LVIS_DROPHILITED)
                 ' ' You can add code here to extract more information about the icon like
                 ' ' the loaction in turn.
             Next
         Finally
             ' Free the previously allocated memory in the other process.
             VirtualFreeEx(ProcHandle, pBuff, 0, MEM_RELEASE)
+            hLV.Free()
+            hBuff.Free()
             ' The handle is closed only after VirtualFreeEx, which needs it to release the block.
             CloseHandle(ProcHandle)
         End Try
@@ -240,7 +250,7 @@ Module Utils_DesktopIcons
     ' =@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@= 
     '                                           User32.dll
     ' =@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@=@= 
-    Private Declare Auto Function SendMessage Lib "user32.DLL" (ByVal hWnd As IntPtr, ByVal Msg As UInt32, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    Private Declare Auto Function SendMessage Lib "user32.DLL" (ByVal hWnd As IntPtr, ByVal Msg As UInt32, ByVal wParam As Integer, ByVal lParam As IntPtr) As Integer
     Private Declare Auto Function FindWindow Lib "user32.DLL" (ByVal lpszClass As String, ByVal lpszWindow As String) As IntPtr
     Private Declare Auto Function FindWindowEx Lib "user32.DLL" (ByVal hwndParent As IntPtr, _
         ByVal hwndChildAfter As IntPtr, ByVal lpszClass As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpszWindow As String) As IntPtr

@@ -100,7 +100,7 @@ Module Utils_FileFunctions
             While pos > 0
                 folder = Left(FolderName, pos)
                 If FolderExists(folder) Then
-                    System.IO.File.SetAttributes(folder, System.IO.FileAttributes.Archive)
+                    System.IO.File.SetAttributes(folder, System.IO.File.GetAttributes(folder) Or System.IO.FileAttributes.Archive)
                 Else
                     My.Computer.FileSystem.CreateDirectory(folder)
                 End If

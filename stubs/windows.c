@@ -12,16 +12,21 @@
 #include <sys/mman.h>
 #include <unistd.h>
 
-/* libgdiplus ships no headers: the two calls used, as it exports them. */
+/* libgdiplus ships no headers: the three calls used, as it exports them. */
 typedef struct { uint32_t version; void *callback; int32_t suppressThread, suppressCodecs; } GdiplusStartupInput;
 int GdiplusStartup(uintptr_t *token, const GdiplusStartupInput *input, void *output);
 int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, void *scan0, void **bitmap);
+int GdipDisposeImage(void *image);
 
 typedef struct { void *hIcon; int32_t iIcon, dwAttributes; char szDisplayName[260], szTypeName[80]; } SHFILEINFOA;
 
 #define SHGFI_SMALLICON 0x1
 #define SHGFI_ICON 0x100
 #define PixelFormat32bppARGB 0x26200A
+
+/* Like Windows, a process holds at most 10000 icons at a time; past that, no icon is made. */
+#define ICON_QUOTA 10000
+static int icons;
 
 uintptr_t SHGetFileInfoA(const char *path, uint32_t attributes, SHFILEINFOA *info, uint32_t size, uint32_t flags)
 {
@@ -30,9 +35,17 @@ uintptr_t SHGetFileInfoA(const char *path, uint32_t attributes, SHFILEINFOA *inf
     int side = (flags & SHGFI_SMALLICON) ? 16 : 32;
     if (path == NULL) return 0;
     if (flags & SHGFI_ICON) {
-        if (!token && GdiplusStartup(&token, &input, NULL) != 0) return 0;
+        if (icons >= ICON_QUOTA || (!token && GdiplusStartup(&token, &input, NULL) != 0)) return 0;
         if (GdipCreateBitmapFromScan0(side, side, 0, PixelFormat32bppARGB, NULL, &info->hIcon) != 0) return 0;
+        icons++;
     }
+    return 1;
+}
+
+int32_t DestroyIcon(void *icon)
+{
+    if (icon == NULL || GdipDisposeImage(icon) != 0) return 0;
+    icons--;
     return 1;
 }
 
@@ -64,13 +77,12 @@ intptr_t OpenProcess(uint32_t access, int32_t inherit, uint32_t pid) { return pi
 
 int32_t CloseHandle(intptr_t handle) { return handle != 0; }
 
-/* MelreVel turns the block's address into a 32-bit Integer, so it lies below 2^31 (MAP_32BIT).
- * Its first word keeps the mapped length for VirtualFreeEx. */
+/* The block's first word keeps the mapped length for VirtualFreeEx. */
 void *VirtualAllocEx(intptr_t process, void *address, uint32_t size, uint32_t type, uint32_t protect)
 {
     size_t *block;
     if (process != getpid()) return NULL;
-    block = mmap(NULL, size + sizeof *block, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT, -1, 0);
+    block = mmap(NULL, size + sizeof *block, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS, -1, 0);
     if (block == MAP_FAILED) return NULL;
     *block = size + sizeof *block;
     return block + 1;
@@ -148,9 +160,9 @@ static int32_t get_text(const char *name, LVITEMW *item)
     return 1;
 }
 
-int32_t SendMessage(intptr_t hwnd, uint32_t msg, int32_t wparam, int32_t lparam)
+int32_t SendMessage(intptr_t hwnd, uint32_t msg, int32_t wparam, intptr_t lparam)
 {
-    void *data = (void *)(intptr_t)lparam;
+    void *data = (void *)lparam;
     int32_t x = wparam / ROWS * CELL_W, y = wparam % ROWS * CELL_H, kind;
     if (hwnd != LISTVIEW) return 0;
     if (msg == LVM_GETITEMCOUNT) {
@@ -169,5 +181,5 @@ int32_t SendMessage(intptr_t hwnd, uint32_t msg, int32_t wparam, int32_t lparam)
         *(RECT *)data = (RECT){ x, kind == LVIR_LABEL ? y + ICON_H : y, x + CELL_W, kind == LVIR_ICON ? y + ICON_H : y + CELL_H };
         return 1;
     }
-    return 0;
+    return 0; /* LVM_GETITEMSTATE among them: the stand-in's icons are never selected, focused, cut or drop targets. */
 }

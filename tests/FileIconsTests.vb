@@ -16,6 +16,15 @@ Public Class FileIconsTests
     End Sub
 
     <Fact>
+    Public Sub IconsLeaveNoShellHandleBehind()
+        For i As Integer = 1 To 10000
+            FileIcons.getSmallIcon("report.txt").Dispose()
+            FileIcons.getFolderSmallIcon().Dispose()
+        Next
+        Assert.NotNull(FileIcons.getSmallIcon("report.txt"))
+    End Sub
+
+    <Fact>
     Public Sub NoNameGivesNoIcon()
         Assert.Null(FileIcons.getIcon(Nothing))
     End Sub
