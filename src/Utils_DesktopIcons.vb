@@ -107,7 +107,7 @@ Module Utils_DesktopIcons
                     DesktopIcons(i).IconName = Left(DesktopIcons(i).IconName, NamePos - 1)
                 End If
 
-                ' EXPLORERO6 / LOW LEVEL / TRY 2 : Get the first icon position 
+                ' Get the icon position
                 SendMessage(hWndListView, LVM_GETITEMPOSITION, i, pBuff)
                 Dim d As Point() = New Point(0) {}
                 Dim hD As GCHandle = GCHandle.Alloc(d, GCHandleType.Pinned)
@@ -117,7 +117,7 @@ Module Utils_DesktopIcons
                 hD.Free()
                 DesktopIcons(i).IconLocation = d(0)
 
-                ' EXPLORERO6 / HIGH LEVEL / TRY 1 : Get the first icon rectangle (!? NO WORKING !?)
+                ' Get the icon rectangle
                 Dim Rc As RECTAPI() = New RECTAPI(0) {}
                 Dim hRc As GCHandle = GCHandle.Alloc(Rc, GCHandleType.Pinned)
                 ' LVM_GETITEMRECT reads the left field as the kind of rectangle wanted, so it is
