@@ -159,8 +159,7 @@ Module Utils_DesktopIcons
     Friend Function Get_CursorPointedIcon_Info() As String
         Dim DesktopIcons() As IconParams
         DesktopIcons = GetDesktopIcons()
-        For Each Icon As IconParams In DesktopIcons
-            Dim I As IconParams = Icon
+        For Each I As IconParams In DesktopIcons
             If I.IconRect.Contains(Cursor.Position) Then
                 Get_CursorPointedIcon_Info = I.IconName _
                 & I.IconLocation.ToString _
@@ -168,7 +167,7 @@ Module Utils_DesktopIcons
                 & " Iconstate=" & I.IconState.ToString
                 Exit Function
             End If
-        Next Icon
+        Next I
         Get_CursorPointedIcon_Info = ""
     End Function
 
@@ -178,13 +177,12 @@ Module Utils_DesktopIcons
     Friend Function Get_CursorPointedIcon_Name() As String
         Dim DesktopIcons() As IconParams
         DesktopIcons = GetDesktopIcons()
-        For Each Icon As IconParams In DesktopIcons
-            Dim I As IconParams = Icon
+        For Each I As IconParams In DesktopIcons
             If I.IconRect.Contains(Cursor.Position) Then
                 Get_CursorPointedIcon_Name = I.IconName
                 Exit Function
             End If
-        Next Icon
+        Next I
         Get_CursorPointedIcon_Name = ""
     End Function
 
