@@ -237,7 +237,7 @@ Module Utils_DesktopIcons
         ByVal lpBaseAddress As IntPtr, _
         ByVal lpBuffer As IntPtr, _
         ByVal nSize As Integer, _
-        ByRef vNumberOfBytesRead As UInteger) As Boolean
+        ByRef vNumberOfBytesWritten As UInteger) As Boolean
     Private Declare Function ReadProcessMemory Lib "kernel32.dll" (ByVal hProcess As IntPtr, _
         ByVal lpBaseAddress As IntPtr, _
         ByVal lpBuffer As IntPtr, _
